@@ -119,6 +119,8 @@ End Class
 
         Try
             objSock = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            objSock.SendTimeout = m_iTimeOut
+            objSock.ReceiveTimeout = m_iTimeOut
             ipdpServer = New IPEndPoint(Dns.Resolve(m_sRemoteHost).AddressList(0), m_iRemotePort)
             objSock.Connect(ipdpServer)
             iRetCode = ReadLine()
@@ -189,7 +191,7 @@ End Class
             If bytes.Length <= m_BlockSize Then
                 iRetCode = objData.Send(bytes)
                 If iRetCode <> bytes.Length Then Return False
-                RaiseEvent TransferProgress(Me, New TransferProgressEvent(iRetCode, iRetCode))
+                RaiseEvent TransferProgress(Me, New TransferProgressEvent(iRetCode, 0))
             Else
                 For Offset = 0 To bytes.Length Step m_BlockSize
                     If Offset + BytesToSend > bytes.Length Then
@@ -321,6 +323,12 @@ End Class
 
             If objData.Connected Then objData.Close()
             objData = Nothing
+
+            ' The closing reply follows the data, unless it came with RETR's reply.
+            If Not sLastMsg.StartsWith("226") Then
+                iRetCode = ReadLine()
+                If (iRetCode <> 226) And (iRetCode <> 250) Then Return Nothing
+            End If
 
             Return bytes
         Catch ex As Exception
@@ -463,7 +471,7 @@ End Class
 
             objData = CreateDataSocket()
             iRetCode = SendCommand("NLST " & sMask)
-            If (iRetCode <> 150) And (iRetCode <> 125) Then Return Nothing
+            If (iRetCode <> 150) And (iRetCode <> 125) And (iRetCode <> 226) Then Return Nothing
 
             Do
                 Array.Clear(DataBuffer, 0, DataBuffer.Length)
@@ -475,8 +483,11 @@ End Class
             If objData.Connected Then objData.Close()
             objData = Nothing
 
-            iRetCode = ReadLine()
-            If iRetCode <> 226 Then Return Nothing
+            ' As with RETR, the closing reply may have come with NLST's.
+            If Not sLastMsg.StartsWith("226") Then
+                iRetCode = ReadLine()
+                If iRetCode <> 226 Then Return Nothing
+            End If
 
             Data = strList.Split(Chr(&HA))
 
@@ -553,6 +564,8 @@ End Class
             dataPort = CType((CLng(sIPAddress(4)) * 256.0) + CLng(sIPAddress(5)), Long)
 
             objSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            objSocket.SendTimeout = m_iTimeOut
+            objSocket.ReceiveTimeout = m_iTimeOut
             ipdpDtp = New IPEndPoint(Dns.Resolve(dataHost).AddressList(0), dataPort)
             objSocket.Connect(ipdpDtp)
 
