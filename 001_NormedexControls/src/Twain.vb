@@ -33,9 +33,9 @@ Public Class Twain
 
     Private m_Image As Image
     ''' <summary>
-    ''' This is indexed by TWAIN_CLASS_COLOURTYPE: 2 bits for BW, 8 for grey and 24 for RGB.
+    ''' This is indexed by TWAIN_CLASS_COLOURTYPE: 1 bit for BW, 8 for grey and 24 for RGB.
     ''' </summary>
-    Private BITDEPTH() As Short = {2, 8, 24}
+    Private BITDEPTH() As Short = {1, 8, 24}
     Private Const TW_SUCCESS As Integer = &H0
     Private Const GHND As Integer = &H42
     Private Const SRCCOPY As Integer = &HCC0020
@@ -93,7 +93,7 @@ Public Class Twain
     Private Const TWPT_BW As Integer = 0
     Private Const TWPT_GRAY As Integer = 1
     Private Const TWPT_RGB As Integer = 2
-    Private Const TWBD_BW As Integer = 2
+    Private Const TWBD_BW As Integer = 1
     Private Const TWBD_GRAY As Integer = 8
     Private Const TWBD_RGB As Integer = 24
     Private Const TWTY_INT16 As Integer = &H1S
