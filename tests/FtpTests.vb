@@ -196,6 +196,14 @@ Public Class FtpTests
     End Sub
 
     <Fact>
+    Public Sub TheScanUploadExampleUploadsTheScan()
+        Assert.Equal(0, ScanUpload.Program.Main({"127.0.0.1", CStr(Server.Port), "user", "secret", "page.png", "100", "GREY", "0", "0", "2", "3"}))
+        Using page As Image = Image.FromFile(Path.Combine(Server.Folder, "page.png"))
+            Assert.Equal(New Size(200, 300), page.Size)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TimeoutEndsAConnectToAServerThatNeverAnswers()
         Dim silent As New TcpListener(IPAddress.Loopback, FtpServer.FreePort())
         silent.Start()
