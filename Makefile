@@ -9,7 +9,7 @@ build: $(STUBS)
 	dotnet build Normedex.sln
 
 test: build
-	xvfb-run -a mono $(RUNNER) tests/bin/Debug/net48/Normedex.Tests.dll -parallel none
+	timeout 900 xvfb-run -a mono $(RUNNER) tests/bin/Debug/net48/Normedex.Tests.dll -parallel none
 
 fingerprint-example: build
 	xvfb-run -a mono examples/FingerPrintExample/bin/Debug/net48/FingerPrintExample.exe

@@ -17,7 +17,8 @@
 #define TEMPLATE_SIZE (BLOCK_ROWS * BLOCK_COLS)
 #define DARK 128
 
-enum { PBOK, PBNOREADER, PBINVALID_PARAMETERS = 3, PBINVALID_TEMPLATE, PBSENSOR = 2 };
+enum { PBOK, PBNOREADER, PBINVALID_PARAMETERS = 3, PBINVALID_TEMPLATE };
+#define PBSENSOR 2 /* the capabilities bit of a fingerprint sensor */
 
 static int security_level = 4;
 

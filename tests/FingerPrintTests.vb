@@ -12,15 +12,20 @@ Public Class FingerPrintTests
     End Sub
 
     ''' <summary>
-    ''' Creates the control on a form, clicking Close on the About box as its user would.
+    ''' Runs what shows the About box, clicking its Close button as its user would.
     ''' </summary>
-    Private Function NewFingerPrint() As FingerPrint
+    Private Sub ClosingTheAboutBox(ByVal shows As Action)
         Dim closer As New System.Windows.Forms.Timer()
         closer.Interval = 50
         AddHandler closer.Tick, Sub() ClickClose()
         closer.Start()
-        Dim control As New FingerPrint()
+        shows()
         closer.Dispose()
+    End Sub
+
+    Private Function NewFingerPrint() As FingerPrint
+        Dim control As FingerPrint = Nothing
+        ClosingTheAboutBox(Sub() control = New FingerPrint())
         Return control
     End Function
 
@@ -91,12 +96,7 @@ Public Class FingerPrintTests
     Public Sub TheAboutBoxShowsOnCreationAndOnAbout()
         Dim control As FingerPrint = NewFingerPrint()
         Assert.Equal({"about {Width=16, Height=16} {Width=16, Height=16}"}, Seen)
-        Dim closer As New System.Windows.Forms.Timer()
-        closer.Interval = 50
-        AddHandler closer.Tick, Sub() ClickClose()
-        closer.Start()
-        control.About()
-        closer.Dispose()
+        ClosingTheAboutBox(AddressOf control.About)
         Assert.Equal(2, Seen.Count)
     End Sub
 
