@@ -1,5 +1,5 @@
 # make test: builds the stand-ins in stubs/, the libraries, tests and examples, and runs the tests.
-RUNNER = $(HOME)/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
+RUNNER = $(or $(NUGET_PACKAGES),$(HOME)/.nuget/packages)/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 STUBS = stubs/bin/libkernel32.so stubs/bin/libuser32.so stubs/bin/libtwain_32.so stubs/bin/libpb.so
 export LD_LIBRARY_PATH := $(CURDIR)/stubs/bin
 
