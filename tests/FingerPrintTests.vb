@@ -151,6 +151,8 @@ Public Class FingerPrintTests
         WaitFor("14 Too much on the left.")
         Place(0, covered:=Function(x, y) x >= 128)
         WaitFor("13 Too much to right.")
+        Place(0)
+        WaitFor("in")
     End Sub
 
     <Fact>

@@ -150,7 +150,7 @@ Public Class FingerPrint
 #Region " Member Variables "
 
     ''' <summary>
-    ''' Holds the previous tick's m_Finger, so FingerIn and FingerOut fire once per transition.
+    ''' Holds the previous tick's m_Finger, so FingerOut fires once per transition.
     ''' </summary>
     Dim m_Bak As Integer = 0 ' Back finger; used to set the proper event
     Dim m_Finger As Integer = 0 ' Finger present ?
@@ -431,10 +431,11 @@ Public Class FingerPrint
                                                 RaiseError(ErrorsConstants.PBNOBETTERQUALITY)
                                             Else
                                                 ' Repaints on every accepted tick; FingerIn fires
-                                                ' only on a change.
+                                                ' when the last status was not OK, so also when an
+                                                ' earlier scan of the same touch was refused.
                                                 Invalidate()
                                                 ' Generate the fingerin event
-                                                If m_Bak <> m_Finger Then
+                                                If m_Status <> ErrorsConstants.PBOK Then
                                                     m_Status = ErrorsConstants.PBOK
                                                     RaiseEvent FingerIn()
                                                 End If
