@@ -187,7 +187,7 @@ static void *native_image(void)
     header->biSizeImage = stride * height;
     header->biXPelsPerMeter = (int32_t)lround(xres / 0.0254);
     header->biYPelsPerMeter = (int32_t)lround(yres / 0.0254);
-    header->biClrUsed = colours;
+    header->biClrUsed = 0; /* 0: the full palette of 2 or 256 entries, or none at 24 bits */
     for (i = 0; i < colours; i++) /* entry 0 black, the last white */
         memset(palette + i * 4, i * 255 / (colours - 1), 3);
     for (row = 0; row < height; row++) {

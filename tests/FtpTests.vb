@@ -112,7 +112,9 @@ Public Class FtpTests
     Public Sub UploadOfALocalFile()
         Dim local As String = Path.GetTempFileName()
         File.WriteAllBytes(local, Bytes(300))
-        Assert.True(Login().Upload(local, "local.bin"))
+        Using reader As New FileStream(local, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Assert.True(Login().Upload(local, "local.bin"))
+        End Using
         Assert.Equal(Bytes(300), Stored("local.bin"))
         Assert.False(Login().Upload(local & ".missing", "missing.bin"))
         File.Delete(local)
@@ -138,6 +140,8 @@ Public Class FtpTests
         Dim client As FTP = Login()
         Assert.Equal(Bytes(8 << 20), client.Download("a.txt"))
         Assert.Equal({8 << 20, 0}, {Progress.Last.BytesSend, Progress.Last.BytesRemaining})
+        File.WriteAllBytes(Path.Combine(Server.Folder, "empty.bin"), {})
+        Assert.Empty(client.Download("empty.bin"))
         Thread.Sleep(200) ' any reply left unread has arrived by now
         Assert.Equal(20000L, client.GetFileSize("big.bin"))
         Assert.True(client.RenameFile("big.bin", "renamed.bin"))
@@ -167,6 +171,11 @@ Public Class FtpTests
         File.WriteAllBytes(Path.Combine(Server.Folder, "listed.txt"), Bytes(3))
         Dim names As String() = Login().GetFileList(".")
         Assert.Contains("listed.txt", names.Select(Function(n) n.Trim()))
+        Directory.CreateDirectory(Path.Combine(Server.Folder, "many"))
+        For i As Integer = 1 To 10000
+            File.WriteAllBytes(Path.Combine(Server.Folder, "many", String.Format("listed-in-a-long-folder-{0}.txt", i)), {})
+        Next
+        Assert.Equal(10000, Login().GetFileList("many").Count(Function(n) n.Trim() <> ""))
     End Sub
 
     <Fact>

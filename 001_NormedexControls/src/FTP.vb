@@ -73,11 +73,11 @@ End Class
     End Property
 
     <Description("Return or set the FTP remote port.")> _
-    Public Property RemotePort() As Short
+    Public Property RemotePort() As Integer
         Get
             Return m_iRemotePort
         End Get
-        Set(ByVal Value As Short)
+        Set(ByVal Value As Integer)
             m_iRemotePort = Value
         End Set
     End Property
@@ -147,6 +147,7 @@ End Class
             Return True
         Catch ex As Exception
             sLastMsg = ex.ToString
+            If Not (objSock Is Nothing) Then objSock.Close()
             objSock = Nothing
             Return False
         End Try
@@ -186,7 +187,10 @@ End Class
             If objData Is Nothing Then Return False
 
             iRetCode = SendCommand("STOR " & sRemoteFileName)
-            If (iRetCode <> 125) And (iRetCode <> 150) Then Return False
+            If (iRetCode <> 125) And (iRetCode <> 150) Then
+                objData.Close()
+                Return False
+            End If
 
             If bytes.Length <= m_BlockSize Then
                 iRetCode = objData.Send(bytes)
@@ -229,7 +233,7 @@ End Class
             If File.Exists(sLocalFileName) = False Then Return False
             dimFileLength = CType(New FileInfo(sLocalFileName).Length, Long)
             ReDim bytesBuffer(dimFileLength - 1)
-            fsFileStream = New FileStream(sLocalFileName, FileMode.Open)
+            fsFileStream = New FileStream(sLocalFileName, FileMode.Open, FileAccess.Read)
             fsFileStream.Read(bytesBuffer, 0, dimFileLength)
             Return Upload(sRemoteFileName, bytesBuffer)
         Catch ex As Exception
@@ -249,7 +253,7 @@ End Class
         Dim imgF As ImageFormat
         Dim bytes() As Byte
 
-        ext = sRemoteFileName.Substring(sRemoteFileName.Length - 4).ToUpper()
+        ext = Path.GetExtension(sRemoteFileName).ToUpper()
 
         If ext = ".GIF" Then
             imgF = ImageFormat.Gif
@@ -298,11 +302,14 @@ End Class
             objData = CreateDataSocket()
             If objData Is Nothing Then Return Nothing
 
+            ' SIZE gives 0 for an empty file or when the server lacks it; RETR decides.
             dimFileLength = GetFileSize(sRemoteFileName)
-            If dimFileLength = 0 Then Return Nothing
 
             iRetCode = SendCommand("RETR " & sRemoteFileName)
-            If (iRetCode <> 125) And (iRetCode <> 150) And (iRetCode <> 226) Then Return Nothing
+            If (iRetCode <> 125) And (iRetCode <> 150) And (iRetCode <> 226) Then
+                objData.Close()
+                Return Nothing
+            End If
 
             Dim ms As New MemoryStream()
 
@@ -317,7 +324,7 @@ End Class
 
             RaiseEvent TransferProgress(Me, New TransferProgressEvent(dimFileLength, 0))
 
-            If ms.Length > 0 Then bytes = ms.ToArray
+            bytes = ms.ToArray
             ms.Close()
             ms = Nothing
 
@@ -346,8 +353,11 @@ End Class
                 If bytes.Length = 0 Then Return Nothing
                 str = New MemoryStream(bytes.Length)
                 str.Write(bytes, 0, bytes.Length)
+                str.Position = 0
 
                 Dim img As Image = System.Drawing.Image.FromStream(str)
+                ' The image reads from the stream for as long as it lives, so it is left open.
+                str = Nothing
 
                 Return img
             Else
@@ -470,14 +480,18 @@ End Class
             If objSock Is Nothing Then Return Nothing
 
             objData = CreateDataSocket()
+            If objData Is Nothing Then Return Nothing
             iRetCode = SendCommand("NLST " & sMask)
-            If (iRetCode <> 150) And (iRetCode <> 125) And (iRetCode <> 226) Then Return Nothing
+            If (iRetCode <> 150) And (iRetCode <> 125) And (iRetCode <> 226) Then
+                objData.Close()
+                Return Nothing
+            End If
 
             Do
                 Array.Clear(DataBuffer, 0, DataBuffer.Length)
                 iRetCode = objData.Receive(DataBuffer, DataBuffer.Length, 0)
                 strList &= ASCII.GetString(DataBuffer, 0, iRetCode)
-                If iRetCode < DataBuffer.Length Then Exit Do
+                If iRetCode < 1 Then Exit Do
             Loop
 
             If objData.Connected Then objData.Close()

@@ -624,6 +624,8 @@ Public Class Twain
         If iChildError Then Return iChildError
 
 
+        ' OpenTwain opened the default source; it is closed while its identity is still at hand.
+        DSM_EntryID(m_tAppID, 0, DG_CONTROL, DAT_IDENTITY, MSG_CLOSEDS, m_tSrcID)
         '   clear any previous source
         m_tSrcID = Nothing
         m_tSrcID = New TW_IDENTITY
@@ -668,8 +670,8 @@ Public Class Twain
         iChildError = DSM_EntryID(m_tAppID, 0, DG_CONTROL, DAT_IDENTITY, MSG_OPENDS, m_tSrcID)
 
         ' If the source fails to open, the manager is closed again so it is not left open between
-        ' calls.
-        If iChildError Then iChildError = DSM_EntryIntPtr0(m_tAppID, 0, DG_CONTROL, DAT_PARENT, MSG_CLOSEDSM, m_lHndMsgWin)
+        ' calls, and the source's error is returned.
+        If iChildError Then DSM_EntryIntPtr0(m_tAppID, 0, DG_CONTROL, DAT_PARENT, MSG_CLOSEDSM, m_lHndMsgWin)
 
         Return iChildError
 
@@ -728,6 +730,7 @@ Public Class Twain
         ' The unit is set first so that the frame coordinates below are read in that unit.
         capability.AllocHContainer(TWTY_UINT16, iUnits, 0)
         iChildError = DSM_EntryCAP(m_tAppID, m_tSrcID, DG_CONTROL, DAT_CAPABILITY, MSG_SET, capability)
+        capability.FreeHContainer()
         If iChildError Then Return iChildError
 
         Dim imagedim As TW_IMAGELAYOUT
@@ -869,6 +872,8 @@ Public Class Twain
             End If
             '   signal we are finished with the acquisition
             DSM_EntryPXF(m_tAppID, m_tSrcID, DG_CONTROL, DAT_PENDINGXFERS, MSG_ENDXFER, pxfers)
+            GlobalUnlock(hInterface)
+            Runtime.InteropServices.Marshal.FreeHGlobal(hInterface)
             ' The literal 1 here has the same value as DG_CONTROL.
             Return DSM_EntryUI(m_tAppID, m_tSrcID, 1, DAT_USERINTERFACE, MSG_DISABLEDS, uImage)
         End If
@@ -881,6 +886,8 @@ Public Class Twain
             If Not System.Object.Equals(hBmp, IntPtr.Zero) Then
                 GlobalFree(hBmp)
             End If
+            GlobalUnlock(hInterface)
+            Runtime.InteropServices.Marshal.FreeHGlobal(hInterface)
             Return DSM_EntryUI(m_tAppID, m_tSrcID, DG_CONTROL, DAT_USERINTERFACE, MSG_DISABLEDS, uImage)
         End If
 
@@ -890,6 +897,8 @@ Public Class Twain
             If Not System.Object.Equals(hBmp, IntPtr.Zero) Then
                 GlobalFree(hBmp)
             End If
+            GlobalUnlock(hInterface)
+            Runtime.InteropServices.Marshal.FreeHGlobal(hInterface)
             Return DSM_EntryUI(m_tAppID, m_tSrcID, DG_CONTROL, DAT_USERINTERFACE, MSG_DISABLEDS, uImage)
         End If
 
@@ -931,6 +940,8 @@ CloseSource:
         End If
 
         With bmpInHeader
+            ' A biClrUsed of 0 at 8 bits or fewer stands for the full palette of 2^biBitCount entries.
+            If .biClrUsed = 0 And .biBitCount <= 8 Then .biClrUsed = 1 << .biBitCount
             ' Total DIB size is the info header, then biClrUsed palette entries of 4 bytes each,
             ' then rows padded to a multiple of 4 bytes. For example, 100 pixels wide at 24 bpp
             ' gives (2400+31)\32*4 = 300 bytes per row, and 50 rows give 15000 bytes, plus the

@@ -25,7 +25,7 @@ Public Module Program
 
         Dim client As New FTP()
         client.RemoteHost = args(0)
-        client.RemotePort = CShort(args(1))
+        client.RemotePort = CInt(args(1))
         client.RemoteUser = args(2)
         client.RemotePassword = args(3)
         AddHandler client.TransferProgress, Sub(sender, progress) Console.WriteLine(
