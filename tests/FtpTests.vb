@@ -5,7 +5,7 @@ Public Class FtpServer
     Implements IDisposable
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-    Public ReadOnly Port As Short
+    Public ReadOnly Port As Integer
     Private ReadOnly Server As Process
 
     Public Sub New()
@@ -28,10 +28,10 @@ Public Class FtpServer
         Next
     End Sub
 
-    Public Shared Function FreePort() As Short
+    Public Shared Function FreePort() As Integer
         Dim random As New Random()
         Do
-            Dim candidate As Short = CShort(20000 + random.Next(12000))
+            Dim candidate As Integer = 20000 + random.Next(12000)
             Try
                 Dim listener As New TcpListener(IPAddress.Loopback, candidate)
                 listener.Start()
@@ -218,7 +218,7 @@ Public Class FtpTests
         silent.Start()
         Dim client As New FTP()
         client.RemoteHost = "127.0.0.1"
-        client.RemotePort = CShort(CType(silent.LocalEndpoint, IPEndPoint).Port)
+        client.RemotePort = CType(silent.LocalEndpoint, IPEndPoint).Port
         client.Timeout = 300
         Dim connecting As Task(Of Boolean) = Task.Run(Function() client.Connect())
         Assert.True(connecting.Wait(5000))
