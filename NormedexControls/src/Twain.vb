@@ -305,14 +305,8 @@ Public Class Twain
         Friend Function GetValue() As Short
             Dim pContainer As IntPtr
             Dim TW As TW_ONEVALUE
-            Dim pTW As Object
             pContainer = GlobalLock(hContainer)
-            pTW = Marshal.PtrToStructure(pContainer, GetType(TW_ONEVALUE))
-            If IsNothing(pTW) Then
-                TW = Nothing
-            Else
-                TW = CType(pTW, TW_ONEVALUE)
-            End If
+            TW = CType(Marshal.PtrToStructure(pContainer, GetType(TW_ONEVALUE)), TW_ONEVALUE)
             GlobalUnlock(hContainer)
             GlobalFree(hContainer)
             Return TW.Item1
@@ -367,7 +361,7 @@ Public Class Twain
     Private m_lHndMsgWin As IntPtr   'handle of window to receive messages
     Private m_tAppID As TW_IDENTITY  'twain identifier for client application
     Private m_tSrcID As TW_IDENTITY  'twain identifier for scanner
-    Private b_CancelScaning As Boolean 'cancel scan opertation
+    Private b_CancelScanning As Boolean 'cancel scan operation
 
     ''' <summary>
     ''' hWnd becomes the parent for the manager and the source's dialog. Scanning blocks the thread
@@ -650,7 +644,7 @@ Public Class Twain
     ''' </summary>
     <Description("Cancel scanning operation")> _
     Public Sub CancelOperation()
-        b_CancelScaning = True
+        b_CancelScanning = True
     End Sub
 
 #End Region
@@ -741,7 +735,6 @@ Public Class Twain
 
         If iRight > 0 Then imagedim.Frame.Right.FromInt64(iRight)
         If iBottom > 0 Then imagedim.Frame.Bottom.FromInt64(iBottom)
-        iChildError = 0
 
         imagedim.Frame.Left.FromInt64(iLeft)
         imagedim.Frame.Top.FromInt64(iTop)
@@ -829,7 +822,7 @@ Public Class Twain
         Dim hInterface As System.IntPtr
         Dim twEvent As TW_EVENT
 
-        b_CancelScaning = False
+        b_CancelScanning = False
         ' The source receives 1 to show its own dialog, or 0 to scan silently.
         uImage.ShowUI = CType(System.Math.Abs(ShowInterface), Short)
         uImage.ModalUI = 1
@@ -840,7 +833,7 @@ Public Class Twain
 
         ' The unmanaged buffer holds a copy of each MSG, because the source reads the event
         ' through the pEvent pointer.
-        hInterface = Runtime.InteropServices.Marshal.AllocHGlobal(Len(tEvent))
+        hInterface = Marshal.AllocHGlobal(Len(tEvent))
         twEvent.pEvent = GlobalLock(hInterface)
         ' This loop runs on the calling thread and takes every message for the thread (hwnd 0).
         ' Each message is offered to the source first. The loop stops on MSG_XFERREADY, jumps to
@@ -848,7 +841,7 @@ Public Class Twain
         Do While GetMessage(tEvent, 0, 0, 0)
             ' Reset each pass so a message code left over from an earlier event is not acted on.
             twEvent.TWMessage = 0
-            System.Runtime.InteropServices.Marshal.StructureToPtr(tEvent, twEvent.pEvent, True)
+            Marshal.StructureToPtr(tEvent, twEvent.pEvent, True)
             iChildError = DSM_EntryEVT(m_tAppID, m_tSrcID, DG_CONTROL, DAT_EVENT, MSG_PROCESSEVENT, twEvent)
             Select Case twEvent.TWMessage
                 Case MSG_XFERREADY
@@ -858,7 +851,7 @@ Public Class Twain
             End Select
             Call TranslateMessage(tEvent)
             Call DispatchMessage(tEvent)
-            If b_CancelScaning Then Exit Do
+            If b_CancelScanning Then Exit Do
         Loop
 
         ' For a native transfer, hBmp receives a global handle to a DIB. TWRC_XFERDONE (6) is the
@@ -873,9 +866,8 @@ Public Class Twain
             '   signal we are finished with the acquisition
             DSM_EntryPXF(m_tAppID, m_tSrcID, DG_CONTROL, DAT_PENDINGXFERS, MSG_ENDXFER, pxfers)
             GlobalUnlock(hInterface)
-            Runtime.InteropServices.Marshal.FreeHGlobal(hInterface)
-            ' The literal 1 here has the same value as DG_CONTROL.
-            Return DSM_EntryUI(m_tAppID, m_tSrcID, 1, DAT_USERINTERFACE, MSG_DISABLEDS, uImage)
+            Marshal.FreeHGlobal(hInterface)
+            Return DSM_EntryUI(m_tAppID, m_tSrcID, DG_CONTROL, DAT_USERINTERFACE, MSG_DISABLEDS, uImage)
         End If
 
         '   we need to finish the acquisition
@@ -887,7 +879,7 @@ Public Class Twain
                 GlobalFree(hBmp)
             End If
             GlobalUnlock(hInterface)
-            Runtime.InteropServices.Marshal.FreeHGlobal(hInterface)
+            Marshal.FreeHGlobal(hInterface)
             Return DSM_EntryUI(m_tAppID, m_tSrcID, DG_CONTROL, DAT_USERINTERFACE, MSG_DISABLEDS, uImage)
         End If
 
@@ -898,7 +890,7 @@ Public Class Twain
                 GlobalFree(hBmp)
             End If
             GlobalUnlock(hInterface)
-            Runtime.InteropServices.Marshal.FreeHGlobal(hInterface)
+            Marshal.FreeHGlobal(hInterface)
             Return DSM_EntryUI(m_tAppID, m_tSrcID, DG_CONTROL, DAT_USERINTERFACE, MSG_DISABLEDS, uImage)
         End If
 
@@ -910,7 +902,7 @@ CloseSource:
             End If
         End If
         GlobalUnlock(hInterface)
-        Runtime.InteropServices.Marshal.FreeHGlobal(hInterface)
+        Marshal.FreeHGlobal(hInterface)
         Return iChildError
     End Function
 
@@ -931,13 +923,7 @@ CloseSource:
         End If
 
         Dim bmpInHeader As BITMAPINFOHEADER
-        Dim bmpInData As Object
-        bmpInData = Runtime.InteropServices.Marshal.PtrToStructure(pImage, GetType(BITMAPINFOHEADER))
-        If IsNothing(bmpInData) Then
-            bmpInHeader = Nothing
-        Else
-            bmpInHeader = CType(bmpInData, BITMAPINFOHEADER)
-        End If
+        bmpInHeader = CType(Marshal.PtrToStructure(pImage, GetType(BITMAPINFOHEADER)), BITMAPINFOHEADER)
 
         With bmpInHeader
             ' A biClrUsed of 0 at 8 bits or fewer stands for the full palette of 2^biBitCount entries.
@@ -949,7 +935,7 @@ CloseSource:
             DataSize = Len(bmpInHeader) + ((.biClrUsed * Len(bmpColor))) + ((((.biWidth * .biBitCount) + 31) \ 32) * 4 * .biHeight)
 
             ReDim pBinary(DataSize - 1)
-            System.Runtime.InteropServices.Marshal.Copy(pImage, pBinary, 0, DataSize)
+            Marshal.Copy(pImage, pBinary, 0, DataSize)
         End With
 
         Dim BMPHeader As BITMAPFILEHEADER
@@ -964,7 +950,6 @@ CloseSource:
         Dim bwOut As BinaryWriter
         Dim msOut As MemoryStream
         Dim imgIn As Image
-        Dim iRet As Integer
         Try
             msOut = New MemoryStream(Len(BMPHeader) + pBinary.Length)
 
@@ -979,8 +964,7 @@ CloseSource:
                 m_Image = imgIn
             End If
         Catch Ex As Exception
-            iRet = Err.Number
-            Return iRet
+            Return Err.Number
         Finally
             If Not IsNothing(bwOut) Then
                 bwOut.Close()
@@ -1013,7 +997,7 @@ CloseSource:
         gfx.TranslateTransform(0, 0)
         ' The angle is in degrees and grows with the height-to-width ratio. A 1000x1000 image
         ' gives 36 degrees, and a 1000-wide by 1400-high page gives 50.4 degrees.
-        gfx.RotateTransform(CType(36 * Math.Max(iHeight / iWidth, iHeight / iWidth), Single))
+        gfx.RotateTransform(CType(36 * (iHeight / iWidth), Single))
         gfx.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
         gfx.DrawString(DVER, fntWatermark, brText, CType(iWidth / 3, Single), 0, StringFormat.GenericTypographic)
         gfx.Dispose()
@@ -1065,7 +1049,7 @@ CloseSource:
         bData = bmpImage.LockBits(New Rectangle(0, 0, bmpImage.Width, bmpImage.Height), ImageLockMode.ReadWrite, PixelFormat.Format1bppIndexed)
 
         For iH As Integer = 0 To bmpImage.Height - 1
-            For iW As Integer = 0 To CType(bData.Stride, Integer) - 1
+            For iW As Integer = 0 To bData.Stride - 1
                 ' Swapping the two palette entries and inverting every bit leaves each pixel
                 ' looking the same. The result always has white at index 0 and black at index 1.
                 ' Whole stride bytes are inverted, so row padding flips too, but it is never
