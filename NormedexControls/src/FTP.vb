@@ -231,7 +231,7 @@ End Class
         Dim fsFileStream As FileStream
         Try
             If File.Exists(sLocalFileName) = False Then Return False
-            dimFileLength = CType(New FileInfo(sLocalFileName).Length, Long)
+            dimFileLength = New FileInfo(sLocalFileName).Length
             ReDim bytesBuffer(dimFileLength - 1)
             fsFileStream = New FileStream(sLocalFileName, FileMode.Open, FileAccess.Read)
             fsFileStream.Read(bytesBuffer, 0, dimFileLength)
@@ -291,7 +291,6 @@ End Class
         Dim iRetCode As Long
         Dim objData As Socket
         Dim TotBytesRec As Integer = 0
-        Dim img As Image = Nothing
 
         Try
             If objSock Is Nothing Then Return Nothing
@@ -503,7 +502,7 @@ End Class
                 If iRetCode <> 226 Then Return Nothing
             End If
 
-            Data = strList.Split(Chr(&HA))
+            Data = strList.Split(ControlChars.Lf)
 
             Return Data
 
@@ -516,7 +515,7 @@ End Class
     Private Function SendCommand(ByVal sCommand As String) As Long
         sCommand = sCommand.Replace(vbCr, "").Replace(vbLf, "")
         sCommand &= vbNewLine
-        Dim ByteCommand() As Byte = ASCII.GetBytes(sCommand.ToCharArray())
+        Dim ByteCommand() As Byte = ASCII.GetBytes(sCommand)
         objSock.Send(ByteCommand, ByteCommand.Length, 0)
         Return ReadLine()
     End Function
@@ -537,7 +536,7 @@ End Class
                 If iBytes < sBuffer.Length Then Exit Do
             Loop
 
-            Temp = sMSG.Split(Chr(&HA))
+            Temp = sMSG.Split(ControlChars.Lf)
             If (sMSG.Length > 2) Then
                 sMSG = CStr(Temp.GetValue(Temp.Length - 2))
             Else
@@ -570,12 +569,12 @@ End Class
 
             If iRetCode <> 227 Then Return Nothing
 
-            sIPAddress = Me.sLastMsg.Split(CType(",", Char))
+            sIPAddress = Me.sLastMsg.Split(","c)
             sIPAddress(0) = sIPAddress(0).Remove(0, sIPAddress(0).IndexOf("(") + 1)
             sIPAddress(5) = sIPAddress(5).Substring(0, sIPAddress(5).IndexOf(")"))
 
             dataHost = sIPAddress(0) + "." + sIPAddress(1) + "." + sIPAddress(2) + "." + sIPAddress(3)
-            dataPort = CType((CLng(sIPAddress(4)) * 256.0) + CLng(sIPAddress(5)), Long)
+            dataPort = CLng(sIPAddress(4)) * 256 + CLng(sIPAddress(5))
 
             objSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
             objSocket.SendTimeout = m_iTimeOut
