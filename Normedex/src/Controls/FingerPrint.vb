@@ -125,7 +125,7 @@ Public Class FingerPrint
         PBNORESOURCES = 2 ' No resources available
         PBINVALID_PARAMETERS = 3 ' One or more of the parameters are not valid
         PBINVALID_TEMPLATE = 4 ' Invalid template
-        PBCANCEL = 5 ' The canel button was pressed
+        PBCANCEL = 5 ' The cancel button was pressed
         PBNOSMARTCARD = 6 ' No smartcard inserted in the reader
         PBINVALID_SMARTCARD = 7 ' Invalid smartcard
         PBNOCOMMUNICATION = 8 ' No communication to the pc
@@ -172,7 +172,7 @@ Public Class FingerPrint
 
 #End Region
 
-#Region " API Decalrations "
+#Region " API Declarations "
 
     ''' <summary>
     ''' The buffer functions take element 0 ByRef, which gives the driver the start address of the
@@ -253,37 +253,37 @@ Public Class FingerPrint
     Private Function GetPBErrorDescription(ByRef Number As Integer) As String
         ' Description of the error
         Select Case Number
-            Case 1 ' No reader connected
+            Case ErrorsConstants.PBNOREADER
                 Return ("There is no reader connected.")
-            Case 2
+            Case ErrorsConstants.PBNORESOURCES
                 Return ("We have no resources.")
-            Case 3
+            Case ErrorsConstants.PBINVALID_PARAMETERS
                 Return ("The parameters are invalid.")
-            Case 4
+            Case ErrorsConstants.PBINVALID_TEMPLATE
                 Return ("The template is invalid.")
-            Case 5
+            Case ErrorsConstants.PBCANCEL
                 Return ("The user pressed cancel.")
-            Case 6
+            Case ErrorsConstants.PBNOSMARTCARD
                 Return ("There is no smart card in the reader.")
-            Case 7
+            Case ErrorsConstants.PBINVALID_SMARTCARD
                 Return ("The inserted smart card is invalid.")
-            Case 8
+            Case ErrorsConstants.PBNOCOMMUNICATION
                 Return ("There is no device for Precise 100.")
-            Case 15
+            Case ErrorsConstants.PBNOSENSOR
                 Return ("There is no sensor in the reader.")
-            Case 9
+            Case ErrorsConstants.PBDARKIMAGE
                 Return ("Too much pressure.")
-            Case 10
+            Case ErrorsConstants.PBLITTLEPRESS
                 Return ("Little pressure.")
-            Case 254
+            Case ErrorsConstants.PBNOBETTERQUALITY
                 Return ("No better quality.")
-            Case 11
+            Case ErrorsConstants.PBUP
                 Return ("Too much low.")
-            Case 12
+            Case ErrorsConstants.PBBOTTOM
                 Return ("Too much up.")
-            Case 14
+            Case ErrorsConstants.PBRIGHT
                 Return ("Too much on the left.")
-            Case 13
+            Case ErrorsConstants.PBLEFT
                 Return ("Too much to right.")
             Case Else
                 Return ("Unknown error code (" & Number & ")")
@@ -343,7 +343,7 @@ Public Class FingerPrint
         tmrCheck.Stop()
         ' Set local variables
         Dim r, Left, Right, high, low As Integer
-        Dim BT, Present, Capabilities, Confirm As Integer
+        Dim Brightness, Measure, Capabilities, Confirm As Integer
 
         ' Initialize the fingerprint reader
         r = pbInitialize
@@ -385,29 +385,28 @@ Public Class FingerPrint
                             End If
                         Else
                             ' Check image quality
-                            r = pbTextureQuality(aRawImage(0), BT, high)
+                            r = pbTextureQuality(aRawImage(0), Brightness, Measure)
                             If r Then
                                 RaiseError(r)
                             Else
-                                ' BT reports brightness: -1 maps to too much pressure and 1 to too
-                                ' little. The high output is the texture measure compared with
-                                ' Quality.
-                                If BT = -1 Then
+                                ' Brightness -1 maps to too much pressure and 1 to too little. The
+                                ' texture measure is compared with Quality.
+                                If Brightness = -1 Then
                                     m_Status = ErrorsConstants.PBDARKIMAGE
                                     RaiseError(ErrorsConstants.PBDARKIMAGE)
-                                ElseIf BT = 1 Then
+                                ElseIf Brightness = 1 Then
                                     m_Status = ErrorsConstants.PBLITTLEPRESS
                                     RaiseError(ErrorsConstants.PBLITTLEPRESS)
-                                ElseIf high < m_Quality Then
+                                ElseIf Measure < m_Quality Then
                                     m_Status = ErrorsConstants.PBNOBETTERQUALITY
                                     RaiseError(ErrorsConstants.PBNOBETTERQUALITY)
                                 Else
-                                    ' Immediately check if finger is present
-                                    r = pbFingerPosition(aRawImage(0), Present, low, Left, Right)
+                                    ' Check the finger's position
+                                    r = pbFingerPosition(aRawImage(0), high, low, Left, Right)
                                     If r Then
                                         RaiseError(r)
                                     Else
-                                        If Present = 0 Then
+                                        If high = 0 Then
                                             m_Status = ErrorsConstants.PBUP
                                             RaiseError(ErrorsConstants.PBUP)
                                         ElseIf low = 0 Then
